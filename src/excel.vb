@@ -6,6 +6,7 @@ Imports SMath.Math.Numeric
 Imports SMath.Manager
 Imports System.Globalization
 
+Namespace Links
 ''' <summary>
 ''' With one argument the link is a command or a range to read. With two arguments the first is a
 ''' value to write at the link.
@@ -257,3 +258,4 @@ Imports System.Globalization
   End Function
 
 End Class
+End Namespace

@@ -1,0 +1,68 @@
+Imports System.Drawing
+
+''' <summary>Jobs 15 to 18: a range's picture on the clipboard and in PNG files.</summary>
+Public Class PictureTests
+
+    ''' <summary>A1:B2 is two default columns of 48 pt by two rows of 15 pt: 96 x 30 pt, 128 x 40 px.</summary>
+    Private Shared Function Size(file As String) As Size
+        Using picture As New Bitmap(file)
+            Return picture.Size
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Excel_EMF_copies_the_metafile_and_describes_its_layout()
+        Dim sheet As New Worksheet()
+        Assert.Equal("""clipboard_EMF|Option#1""", sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""A1:B2"",1)"))
+        Assert.NotEqual(0, Clipboard.IsFormatAvailable(14))
+        Assert.Equal("""clipboard_EMF|Option#2|FontSz#11|RangeXY#96#30|bgdXY#132#45|emfXY#36#15|R\C#18#7.5|- A -#60#7.5|- B -#108#7.5|- 1 -#18#22|- 2 -#18#38""",
+                     sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""A1:B2"",2)"))
+        Assert.StartsWith("""clipboard_EMF|Option#2|FontSz#14|", sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""A1:B2"",14)"))
+        Assert.StartsWith("""clipboard_EMF|Option#3|FontSz#12|", sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""B2"",312)"))
+    End Sub
+
+    <Fact>
+    Public Sub Excel_PNG_draws_the_metafile_three_times_over_with_or_without_labels()
+        Dim sheet As New Worksheet()
+        Dim plain = Path.Combine(sheet.Folder, "plain.png")
+        Assert.Equal("""" & plain & """", sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""plain.png"",0)"))
+        Assert.Equal(New Size(288, 90), Size(plain))
+        ' The labels add three quarters of a mean column on the left and a mean row on top.
+        sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""labels.png"",2)")
+        Assert.Equal(New Size(396, 135), Size(Path.Combine(sheet.Folder, "labels.png")))
+    End Sub
+
+    <Fact>
+    Public Sub Excel_PNG_skips_unchanged_cells_in_modes_1_and_3()
+        Dim sheet As New Worksheet()
+        Dim file = Path.Combine(sheet.Folder, "fine.png")
+        sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""fine.png"",3)")
+        Assert.Equal(New Size(396, 135), Size(file))
+        IO.File.Delete(file)
+        sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""fine.png"",3)")
+        Assert.False(IO.File.Exists(file))
+        sheet.Eval("excel_IN(""no"",""book.xlsx"",""Sheet1"",""A1"",5)")
+        sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""fine.png"",3)")
+        Assert.True(IO.File.Exists(file))
+    End Sub
+
+    <Fact>
+    Public Sub Excel_PNGv2_exports_with_labels_unless_unchanged()
+        Dim sheet As New Worksheet()
+        Dim file = Path.Combine(sheet.Folder, "v2.png")
+        Assert.Equal("""" & file & """", sheet.Eval("excel_PNGv2(""book.xlsx"",""Sheet1"",""A1:B2"",""v2.png"")"))
+        Assert.Equal(New Size(128 + 48, 40 + 20), Size(file))
+        IO.File.Delete(file)
+        sheet.Eval("excel_PNGv2(""book.xlsx"",""Sheet1"",""A1:B2"",""v2.png"")")
+        Assert.False(IO.File.Exists(file))
+    End Sub
+
+    <Fact>
+    Public Sub Excel_PNGv0_exports_the_plain_range()
+        Dim sheet As New Worksheet()
+        Dim file = Path.Combine(sheet.Folder, "v0.png")
+        Assert.Equal("""" & file & """", sheet.Eval("excel_PNGv0(""book.xlsx"",""Sheet1"",""A1:B2"",""v0.png"")"))
+        Assert.Equal(New Size(128, 40), Size(file))
+    End Sub
+
+End Class
