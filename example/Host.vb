@@ -7,7 +7,7 @@ Imports SMath.Math
 ''' file; each further one is a line of it: name:=expression defines a name, any other line is
 ''' evaluated and printed. With no line it lists the plug-in's functions.
 ''' </summary>
-Module Host
+Public Module Host
 
     Sub Main(args As String())
         Using plugin As IPlugin = New XLSXupdate.Functions.Plugin()

@@ -26,10 +26,10 @@ Public Class PictureTests
         Dim sheet As New Worksheet()
         Dim plain = Path.Combine(sheet.Folder, "plain.png")
         Assert.Equal("""" & plain & """", sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""plain.png"",0)"))
-        Assert.Equal(New Size(288, 90), Size(plain))
+        Assert.Equal(New Size(3 * 128, 3 * 40), Size(plain))
         ' The labels add three quarters of a mean column on the left and a mean row on top.
         sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""labels.png"",2)")
-        Assert.Equal(New Size(396, 135), Size(Path.Combine(sheet.Folder, "labels.png")))
+        Assert.Equal(New Size(3 * 128 + 144, 3 * 40 + 60), Size(Path.Combine(sheet.Folder, "labels.png")))
     End Sub
 
     <Fact>
@@ -37,7 +37,7 @@ Public Class PictureTests
         Dim sheet As New Worksheet()
         Dim file = Path.Combine(sheet.Folder, "fine.png")
         sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""fine.png"",3)")
-        Assert.Equal(New Size(396, 135), Size(file))
+        Assert.Equal(New Size(3 * 128 + 144, 3 * 40 + 60), Size(file))
         IO.File.Delete(file)
         sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""fine.png"",3)")
         Assert.False(IO.File.Exists(file))

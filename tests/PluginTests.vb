@@ -4,14 +4,23 @@ Imports SMath.Manager
 Public Class PluginTests
 
     <Fact>
-    Public Sub Lists_its_sixteen_terms_with_descriptions()
-        Dim terms = Worksheet.Terms()
-        Assert.Equal({"excel/0", "excel/1", "excel/2", "excel_EMF/4", "excel_IN/5", "excel_IO/5", "excel_OUT/3",
-                      "excel_PNG/5", "excel_PNGv0/4", "excel_PNGv2/4", "excel_QUIT/3", "excel_VISIBLE/1",
-                      "readCell/4", "readCell/5", "writeCell/5", "writeCell/6"},
-                     terms.Select(Function(t) t.Text & "/" & t.Arguments.Length).OrderBy(Function(s) s, StringComparer.Ordinal))
-        Assert.Contains(terms, Function(t) t.Description = "(file,sheet,row,col,keep) imports data from the Excel cell.")
-        Assert.Contains(terms, Function(t) t.Description = "(value,link) read/write cells")
+    Public Sub The_host_lists_the_sixteen_terms_with_descriptions()
+        Dim original = Console.Out
+        Dim output As New StringWriter()
+        Console.SetOut(output)
+        Try
+            Host.Main({Path.Combine(Path.GetTempPath(), "doc.sm")})
+        Finally
+            Console.SetOut(original)
+        End Try
+        Dim lines = output.ToString().Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal({"excel, 0", "excel, 1", "excel, 2", "excel_EMF, 4", "excel_IN, 5", "excel_IO, 5", "excel_OUT, 3",
+                      "excel_PNG, 5", "excel_PNGv0, 4", "excel_PNGv2, 4", "excel_QUIT, 3", "excel_VISIBLE, 1",
+                      "readCell, 4", "readCell, 5", "writeCell, 5", "writeCell, 6"},
+                     lines.Select(Function(line) String.Join(",", line.Split(","c).Take(2))).OrderBy(Function(s) s, StringComparer.Ordinal))
+        Assert.Contains("excel, 0, {save:(yes|no),quit:(yes|no)} controls the behavior of functions", lines)
+        Assert.Contains("readCell, 5, (file,sheet,row,col,keep) imports data from the Excel cell.", lines)
+        Assert.Contains("excel, 2, (value,link) read/write cells", lines)
     End Sub
 
     <Fact>

@@ -35,10 +35,6 @@ Public Class Worksheet
         Return started
     End Function
 
-    Public Shared Function Terms() As TermInfo()
-        Return Plugin.GetTermsHandled(New SessionProfile())
-    End Function
-
     Public Function Evaluates(expression As String, ByRef result As Entry) As Boolean
         Return Plugin.TryEvaluateExpression(New Entry(expression), Store, result)
     End Function

@@ -142,7 +142,7 @@ Namespace Microsoft.Office.Interop.Excel
             If format = XlCopyPictureFormat.xlPicture Then
                 Using reference As New Bitmap(1, 1), g = Graphics.FromImage(reference)
                     Dim hdc = g.GetHdc()
-                    Clipboard.SetMetafile(New Metafile(hdc, New RectangleF(0, 0, CSng(Width), CSng(Height)), MetafileFrameUnit.Point))
+                    Clipboard.SetMetafile(New Metafile(hdc, New RectangleF(0, 0, CSng(Width * 96 / 72), CSng(Height * 96 / 72)), MetafileFrameUnit.Pixel))
                     g.ReleaseHdc(hdc)
                 End Using
                 Return
