@@ -27,6 +27,9 @@ Public Class PictureTests
         Dim plain = Path.Combine(sheet.Folder, "plain.png")
         Assert.Equal("""" & plain & """", sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""plain.png"",0)"))
         Assert.Equal(New Size(3 * 128, 3 * 40), Size(plain))
+        ' Mode 1 draws at eight times and reduces to three.
+        sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""smooth.png"",1)")
+        Assert.Equal(New Size(3 * 128, 3 * 40), Size(Path.Combine(sheet.Folder, "smooth.png")))
         ' The labels add three quarters of a mean column on the left and a mean row on top.
         sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""labels.png"",2)")
         Assert.Equal(New Size(3 * 128 + 144, 3 * 40 + 60), Size(Path.Combine(sheet.Folder, "labels.png")))
