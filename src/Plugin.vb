@@ -20,20 +20,25 @@ Public Class Plugin
             Dim instance = DirectCast(Activator.CreateInstance(type), IComputable)
             For Each count In computable.ArgumentCounts
                 _terms.Add(New Term(computable.Name, If(count = 0, TermType.Operand, TermType.Function), count))
-                _functions.Add(computable.Name & "/" & count, instance)
+                _functions.Add(Key(computable.Name, count), instance)
             Next
         Next
     End Sub
 
     Public Function GetTermsHandled(sessionProfile As SessionProfile) As TermInfo() Implements IPlugin.GetTermsHandled
-        Return _terms.Select(Function(term) _functions(term.Text & "/" & term.ArgsCount).GetTermInfo(term, sessionProfile.CurrentLanguage.Abbr)).ToArray()
+        Return _terms.Select(Function(term) _functions(Key(term.Text, term.ArgsCount)).GetTermInfo(term, sessionProfile.CurrentLanguage.Abbr)).ToArray()
     End Function
 
     ''' <summary>Evaluates an entry whose name and argument count match a function; any other is left to the host.</summary>
     Public Function TryEvaluateExpression(value As Entry, context As Store, ByRef result As Entry) As Boolean Implements IPlugin.TryEvaluateExpression
         Dim handler As IComputable = Nothing
-        If Not _functions.TryGetValue(value.Text & "/" & value.Items.Length, handler) Then Return False
+        If Not _functions.TryGetValue(Key(value.Text, value.Items.Length), handler) Then Return False
         Return handler.TryEvaluateExpression(value, context, result)
+    End Function
+
+    ''' <summary>A function is registered under its name and argument count.</summary>
+    Private Shared Function Key(name As String, argsCount As Integer) As String
+        Return name & "/" & argsCount
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -138,29 +138,33 @@ Namespace Microsoft.Office.Interop.Excel
         ''' bitmap of its cells' grid and texts, with xlPicture an enhanced metafile, which stays
         ''' blank since libgdiplus records no drawing into one. Screen and printer look the same.
         ''' </summary>
+        Private Const PixelsPerPoint As Double = 96 / 72
+
         Public Sub CopyPicture(appearance As XlPictureAppearance, format As XlCopyPictureFormat)
+            Dim size As New SizeF(CSng(Width * PixelsPerPoint), CSng(Height * PixelsPerPoint))
             If format = XlCopyPictureFormat.xlPicture Then
                 Using reference As New Bitmap(1, 1), g = Graphics.FromImage(reference)
                     Dim hdc = g.GetHdc()
-                    Clipboard.SetMetafile(New Metafile(hdc, New RectangleF(0, 0, CSng(Width * 96 / 72), CSng(Height * 96 / 72)), MetafileFrameUnit.Pixel))
+                    Clipboard.SetMetafile(New Metafile(hdc, New RectangleF(PointF.Empty, size), MetafileFrameUnit.Pixel))
                     g.ReleaseHdc(hdc)
                 End Using
                 Return
             End If
             _sheet.Workbook.Calculate()
-            Dim picture As New Bitmap(CInt(Width * 96 / 72), CInt(Height * 96 / 72))
+            Dim picture As New Bitmap(CInt(size.Width), CInt(size.Height))
             Using g = Graphics.FromImage(picture), font As New Font(FontFamily.GenericSansSerif, 8)
                 g.Clear(Color.White)
                 Dim y As Single = 0
                 For Each line In Rows
                     Dim x As Single = 0
+                    Dim lineHeight = CSng(line.Height * PixelsPerPoint)
                     For Each cell In line.Columns
-                        Dim box As New RectangleF(x, y, CSng(cell.Width * 96 / 72), CSng(cell.Height * 96 / 72))
+                        Dim box As New RectangleF(x, y, CSng(cell.Width * PixelsPerPoint), lineHeight)
                         g.DrawRectangle(Pens.LightGray, box.X, box.Y, box.Width, box.Height)
                         g.DrawString(_sheet.Cells(cell.Row, cell.Column).Text, font, Brushes.Black, box)
                         x += box.Width
                     Next
-                    y += CSng(line.Height * 96 / 72)
+                    y += lineHeight
                 Next
             End Using
             Clipboard.SetImage(picture)
