@@ -54,14 +54,14 @@ Public Class excel_pngv2
             rangeValues(1, 1) = sheetRange.Value
         End If
 
-        ' The tag, file, sheet, range and size all go into the key, so the same values in
-        ' another range or sheet still force a new export.
-        Dim data As New List(Of String)(New String() {"excel_img_hash", fileName, sheetName, outRange, CStr(c), CStr(r)})
+        ' The tag, file, sheet, range, output path and size all go into the key, so the same
+        ' values in another range or sheet, or for another PNG, still force a new export.
+        Dim data As New List(Of String)(New String() {"excel_img_hash", fileName, sheetName, outRange, outPath, CStr(c), CStr(r)})
 
-        ' Empty cells are dropped, and numbers are formatted to 4 decimals. For example,
+        ' Empty cells keep their place, and numbers are formatted to 4 decimals. For example,
         ' 1.23456 becomes "1.2346", so changes past the fourth decimal do not trigger a
         ' re-export.
-        rangeValues.Cast(Of Object)().ToList().FindAll(Function(x) x IsNot Nothing).ForEach(Sub(x) data.Add(If(IsNumeric(x), CDbl(x).ToString("F4"), x)))
+        rangeValues.Cast(Of Object)().ToList().ForEach(Sub(x) data.Add(If(IsNumeric(x), CDbl(x).ToString("F4"), x)))
 
         Dim hash As String = String.Join("*/\*", data.ToArray()).GetHashCode().ToString()
 
@@ -74,8 +74,6 @@ Public Class excel_pngv2
         ' Attempt limit shared by the copy and clipboard loops. Both loops give up at 100
         ' failures.
         Dim ident As Integer = 100 ' < paste allowed counter
-
-        _hashOld = hash
 
         Dim cntr As Integer ' < define retry counter
         Dim imageDone As Boolean = False ' < paste flag
@@ -141,9 +139,8 @@ Public Class excel_pngv2
             imageThread.Join()
         End While
 
-        ' The poller stops at 101 misses without an image, so reaching the limit means nothing
-        ' was captured.
-        If cntr >= ident Then Throw New System.ApplicationException("Unable to obtain the image")
+        ' The poller stops after 101 misses without an image.
+        If Not imageReady Then Throw New System.ApplicationException("Unable to obtain the image")
 
         ' Range Width and Height are in points. They serve only as the total that each column
         ' and row size is divided by, to scale it into image pixels.
@@ -162,7 +159,7 @@ Public Class excel_pngv2
         Dim bm As Bitmap = New Bitmap(imgwidthpxls + offs4lines, imgheightpxls + offs4rows)
         Dim i As Image = img
 
-        Using g As Drawing.Graphics = System.Drawing.Graphics.FromImage(bm)
+        Using g As Drawing.Graphics = System.Drawing.Graphics.FromImage(bm), labelFont As New Font("Times New Roman", 11, FontStyle.Bold)
 
             g.Clear(Color.White)
 
@@ -174,7 +171,7 @@ Public Class excel_pngv2
             D.LineAlignment = StringAlignment.Center
             D.Alignment = StringAlignment.Center
 
-            g.DrawString("R\C", New Font("Times New Roman", 11, FontStyle.Bold), Brushes.Black, New PointF(offs4lines / 2, offs4rows / 2), D)
+            g.DrawString("R\C", labelFont, Brushes.Black, New PointF(offs4lines / 2, offs4rows / 2), D)
 
             Dim x As Double = offs4lines
             Dim colcntr As Object = 0
@@ -204,7 +201,7 @@ Public Class excel_pngv2
 
                 End While
 
-                g.DrawString("- " & ColName & " -", New Font("Times New Roman", 11, FontStyle.Bold), Brushes.Black, New PointF(x + NewWidth / 2, offs4rows / 2), D)
+                g.DrawString("- " & ColName & " -", labelFont, Brushes.Black, New PointF(x + NewWidth / 2, offs4rows / 2), D)
                 x += NewWidth
                 colcntr += 1
             Next
@@ -219,7 +216,7 @@ Public Class excel_pngv2
             For Each rr As Object In ws.Range(outRange).Rows
                 OldHeigth = rr.Height()
                 NewHeigth = OldHeigth / totheightpxls * imgheightpxls
-                g.DrawString("- " & rowcntr.ToString() & " -", New Font("Times New Roman", 11, FontStyle.Bold), Brushes.Black, New PointF(offs4lines / 2, y + NewHeigth / 2), D)
+                g.DrawString("- " & rowcntr.ToString() & " -", labelFont, Brushes.Black, New PointF(offs4lines / 2, y + NewHeigth / 2), D)
                 y += NewHeigth
                 rowcntr += 1
             Next
@@ -239,8 +236,12 @@ Public Class excel_pngv2
             ' Saves the annotated bitmap, not the raw clipboard image, and overwrites any file
             ' at outPath.
             img.Save(outPath, ImageFormat.Png)
+            ' Remembered only once the PNG is written, so a failed export is tried again.
+            _hashOld = hash
 
         End If
+        img.Dispose()
+        i.Dispose()
 
         ' The path is returned wrapped in double quotes as the function's text result.
         Return String.Format("""{0}""", outPath)
@@ -379,7 +380,7 @@ Public Class excel_pngv0
         ' Blocks until the poller has found an image or used up its attempts.
         ImageThread.Join()
 
-        If errorCounter >= 100 Then Throw New System.ApplicationException("Unable to obtain the image")
+        If Not imageReady Then Throw New System.ApplicationException("Unable to obtain the image")
 
         If imageReady Then
 
@@ -387,6 +388,7 @@ Public Class excel_pngv0
             capturedImage.Save(outPath, ImageFormat.Png)
 
         End If
+        capturedImage?.Dispose()
         capturedImage = Nothing
 
         Return String.Format("""{0}""", outPath)

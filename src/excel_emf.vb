@@ -55,7 +55,7 @@ Public Class excel_emf
 				'repeat on failure
 			End Try
 
-			If t = 100 Then Throw New ApplicationException("Unable to copy the selected range")
+			If t = 100 AndAlso Not bContinue Then Throw New ApplicationException("Unable to copy the selected range")
 		End While
 
 		' The output is a "|"-separated list whose fields use "#" between name and values.
@@ -164,11 +164,19 @@ Public Class excel_emf
 		Dim strResult As String = "clipboard_NONE"
 
 		' Runs on an STA thread for clipboard access; strResult is captured and written back
-		' through the ByRef parameter.
-		Dim t As New Thread(Sub() ThreadProc(sheet, outRange, renderOption, strResult))
+		' through the ByRef parameter, and an error is raised again here, on the caller's thread.
+		Dim failure As Exception = Nothing
+		Dim t As New Thread(Sub()
+								Try
+									ThreadProc(sheet, outRange, renderOption, strResult)
+								Catch ex As Exception
+									failure = ex
+								End Try
+							End Sub)
 		t.SetApartmentState(ApartmentState.STA)
 		t.Start()
 		t.Join()
+		If failure IsNot Nothing Then Throw failure
 
 		result = New Entry(String.Format("""{0}""", strResult))
 

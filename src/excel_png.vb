@@ -36,16 +36,18 @@ Imports System.Threading
 		Dim ColWidth As Integer = rng.Columns.Count
 		Dim RowHeigth As Integer = rng.Rows.Count
 
+		' errorCounter counts the failed attempts: a copy that throws, or no metafile on the
+		' clipboard after it. Each is tried again, so no older clipboard picture is saved.
 		While (Not bContinue) AndAlso (errorCounter <= 100)
-			errorCounter += 1
 			Try
 				sheet.Range(outRange).Select()
 				sheet.Range(outRange).CopyPicture(Excel.XlPictureAppearance.xlScreen, Excel.XlCopyPictureFormat.xlPicture)
 			Catch ex As Exception
+				errorCounter += 1
+				' The 100th failed copy throws instead of looping on.
+				If errorCounter = 100 Then Throw New ApplicationException("Unable to copy the selected range")
+				Continue While
 			End Try
-
-			' At most 100 attempts are made; reaching the 100th throws instead of looping on.
-			If errorCounter = 100 Then Throw New ApplicationException("Unable to copy the selected range")
 
 			Dim EMF As Imaging.Metafile = Nothing
 
@@ -55,8 +57,13 @@ Imports System.Threading
 					' Format 14 is the Windows enhanced metafile format. Passing True lets the
 					' Metafile delete the handle when disposed, which the Using on BMP0 does.
 					EMF = New Imaging.Metafile(hptr, True)
-					Clipboard.Close()
 				End If
+				Clipboard.Close()
+			End If
+
+			If EMF Is Nothing Then
+				errorCounter += 1
+				Continue While
 			End If
 
 			'== Insert the image in the clipboard into a new Bitmap
@@ -114,7 +121,7 @@ Imports System.Threading
 
 								Dim markImg As Image = New Bitmap(rangeW + fieldW, rangeH + fieldH)
 								Dim markSource As Image = bmpPix
-								Using g1 = Graphics.FromImage(markImg)
+								Using g1 = Graphics.FromImage(markImg), labelFont As New Font("Times New Roman", fontSize * PNG_Scale)
 									g1.Clear(Color.White)
 									g1.DrawImage(markSource, New Point(fieldW, fieldH))
 
@@ -122,7 +129,7 @@ Imports System.Threading
 
 									' Font sizes are multiplied by PNG_Scale so labels keep
 									' their size relative to the 3x image.
-									g1.DrawString("R\C", New Font("Times New Roman", fontSize * PNG_Scale), Brushes.Black, New PointF(fieldW / 2, fieldH / 2), sf)
+									g1.DrawString("R\C", labelFont, Brushes.Black, New PointF(fieldW / 2, fieldH / 2), sf)
 
 									Dim xCOL As Double = fieldW
 									i = 0
@@ -150,7 +157,7 @@ Imports System.Threading
 											wCOLIndex = (wCOLIndex - lMod) \ 26
 										End While
 
-										g1.DrawString("- " & sLCR & " -", New Font("Times New Roman", fontSize * PNG_Scale), Brushes.Black, New PointF(xCOL + wCOL / 2, fieldH / 2), sf)
+										g1.DrawString("- " & sLCR & " -", labelFont, Brushes.Black, New PointF(xCOL + wCOL / 2, fieldH / 2), sf)
 										xCOL += wCOL
 										i += 1
 									Next
@@ -165,12 +172,13 @@ Imports System.Threading
 										hROW = pRange.Height  'in Pt
 										hROW = (hROW / OutRangeH) * rangeH
 
-										g1.DrawString("- " & hROWIndex.ToString & " -", New Font("Times New Roman", fontSize * PNG_Scale), Brushes.Black, New PointF(fieldW / 2, yROW + hROW / 2), sf)
+										g1.DrawString("- " & hROWIndex.ToString & " -", labelFont, Brushes.Black, New PointF(fieldW / 2, yROW + hROW / 2), sf)
 										yROW += hROW
 										hROWIndex += 1
 									Next
 									markImg.Save(outPath, ImageFormat.Png)
 								End Using
+								markImg.Dispose()
 							Else
 								Throw New ApplicationException("Incorrect render option; set to 0 - 3")
 							End If
@@ -209,11 +217,11 @@ Imports System.Threading
 				vals(1, 1) = rng.Value
 			End If
 
-			Dim data As New List(Of String)(New String() {"excel_img_hash", fileName, sheetName, outRange, renderOption.ToString, fontSize.ToString, width, height})
+			Dim data As New List(Of String)(New String() {"excel_img_hash", fileName, sheetName, outRange, outPath, renderOption.ToString, fontSize.ToString, width, height})
 
-			' Nothing cells are dropped and numbers are rounded to four decimals, so a change
-			' smaller than 0.0001 does not trigger a redraw.
-			Extensions.Cast(Of Object)(vals).FindAll(Function(x) Not x Is Nothing).ForEach(Sub(x) data.Add(If(IsNumeric(x), CDbl(x).ToString("F4"), x)))
+			' Nothing cells keep their place and numbers are rounded to four decimals, so a
+			' change smaller than 0.0001 does not trigger a redraw.
+			Extensions.Cast(Of Object)(vals).ForEach(Sub(x) data.Add(If(IsNumeric(x), CDbl(x).ToString("F4"), x)))
 
 			' join all into one string and compose a hash
 			Dim hash As String = String.Join("*/\*", data.ToArray).GetHashCode.ToString
@@ -225,16 +233,27 @@ Imports System.Threading
 		End If
 
 		Dim errorCounter As Integer = 0
+		Dim failure As Exception = Nothing
 
 		' Clipboard access needs a single-threaded apartment, so the copy runs on its own STA
 		' thread, and Join keeps the call synchronous. errorCounter is captured by the lambda
-		' and passed ByRef, so the attempt count is visible here after Join.
-		Dim t As New Thread(Sub() ThreadProc(sheet, fontSize, outRange, outPath, renderOption, errorCounter))
+		' and passed ByRef, so the failure count is visible here after Join, and an error on
+		' that thread is raised again here.
+		Dim t As New Thread(Sub()
+								Try
+									ThreadProc(sheet, fontSize, outRange, outPath, renderOption, errorCounter)
+								Catch ex As Exception
+									failure = ex
+								End Try
+							End Sub)
 		t.SetApartmentState(ApartmentState.STA)
 		t.Start()
 		t.Join()
 
-		If (errorCounter >= 100) Then Throw New ApplicationException("Unable to obtain the image")
+		' A failed export is not remembered, so the next call with the same cells tries again.
+		If (failure IsNot Nothing) Or (errorCounter > 100) Then _hashOld = String.Empty
+		If failure IsNot Nothing Then Throw failure
+		If (errorCounter > 100) Then Throw New ApplicationException("Unable to obtain the image")
 
 		' Quoted so the worksheet receives the path as a string.
 		Return String.Format("""{0}""", outPath)

@@ -73,6 +73,8 @@ Public Class readCell
             sFileName = Path.Combine(Path.GetDirectoryName(context.FileName), sFileName)
         End If
         Dim lang = context.SessionProfile.CurrentLanguage.Abbr
+        ' Messages exist for ENG and RUS only; any other language falls back to ENG.
+        If Not _messages.ContainsKey(lang) Then lang = "ENG"
         If Not File.Exists(sFileName) Then
             Throw New Exception(_messages(lang)(0))
         End If

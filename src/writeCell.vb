@@ -74,6 +74,8 @@ Public Class writeCell
         ' before the path is resolved.
         Dim sFileName as String = Environment.ExpandEnvironmentVariables(context.ToString(value.Items(1)))
         Dim lang = context.SessionProfile.CurrentLanguage.Abbr
+        ' Messages exist for ENG and RUS only; any other language falls back to ENG.
+        If Not _messages.ContainsKey(lang) Then lang = "ENG"
         ' Filename with rel. paths support
         If (Not Path.IsPathRooted(sFileName)) AndAlso (Not String.IsNullOrEmpty(context.FileName)) Then
             ' A relative path resolves against the worksheet's folder. A worksheet that has
@@ -128,8 +130,7 @@ Public Class writeCell
                 Throw New Exception(_messages(lang)(3))
             End If
             Dim xlCell As Range = wsCells.Cells(iRow, iCol)
-            ' A failed write is only logged, and the save and the result of 1 below still
-            ' follow.
+            ' A failed write is logged, and the save and the result of 1 below are skipped.
             Try
                 Dim sCell = value.Items(0)
                 ' Only a value whose text is wrapped in double quotes is written as a string.
@@ -140,6 +141,7 @@ Public Class writeCell
                                     context.ToTNumber(sCell).obj.ToDouble())
             Catch ex As Exception
                 Plugin.LogError(ex.Message)
+                Return True
             End Try
             Dim wsArgs As Entry = New Entry("excel")
             ' The save runs only when the worksheet defines excel and its text contains

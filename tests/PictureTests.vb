@@ -19,6 +19,8 @@ Public Class PictureTests
                      sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""A1:B2"",2)"))
         Assert.StartsWith("""clipboard_EMF|Option#2|FontSz#14|", sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""A1:B2"",14)"))
         Assert.StartsWith("""clipboard_EMF|Option#3|FontSz#12|", sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""B2"",312)"))
+        ' An error on the copying thread comes back to the caller instead of ending the program.
+        Assert.ThrowsAny(Of Exception)(Function() sheet.Eval("excel_EMF(""book.xlsx"",""Sheet1"",""A0"",0)"))
     End Sub
 
     <Fact>
@@ -33,11 +35,14 @@ Public Class PictureTests
         ' The labels add three quarters of a mean column on the left and a mean row on top.
         sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""labels.png"",2)")
         Assert.Equal(New Size(3 * 128 + 144, 3 * 40 + 60), Size(Path.Combine(sheet.Folder, "labels.png")))
+        Assert.Equal("Incorrect render option; set to 0 - 3",
+                     Assert.Throws(Of ApplicationException)(Function() sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""bad.png"",-1)")).Message)
     End Sub
 
     <Fact>
     Public Sub Excel_PNG_skips_unchanged_cells_in_modes_1_and_3()
         Dim sheet As New Worksheet()
+        sheet.SetWidth(4, 0)
         Dim file = Path.Combine(sheet.Folder, "fine.png")
         sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""fine.png"",3)")
         Assert.Equal(New Size(3 * 128 + 144, 3 * 40 + 60), Size(file))
@@ -47,17 +52,37 @@ Public Class PictureTests
         sheet.Eval("excel_IN(""no"",""book.xlsx"",""Sheet1"",""A1"",5)")
         sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""A1:B2"",""fine.png"",3)")
         Assert.True(IO.File.Exists(file))
+        ' A hidden column D fails to copy, and no older picture is saved in its place; shown
+        ' again, the same cells are exported.
+        Dim hidden = Path.Combine(sheet.Folder, "hidden.png")
+        Assert.Equal("Unable to copy the selected range",
+                     Assert.Throws(Of ApplicationException)(Function() sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""D1:D2"",""hidden.png"",3)")).Message)
+        Assert.False(IO.File.Exists(hidden))
+        sheet.Eval("excel(""close:book.xlsx"")")
+        sheet.SetWidth(4, 9)
+        sheet.Eval("excel_PNG(""book.xlsx"",""Sheet1"",""D1:D2"",""hidden.png"",3)")
+        Assert.True(IO.File.Exists(hidden))
     End Sub
 
     <Fact>
     Public Sub Excel_PNGv2_exports_with_labels_unless_unchanged()
         Dim sheet As New Worksheet()
+        sheet.SetWidth(4, 0)
         Dim file = Path.Combine(sheet.Folder, "v2.png")
         Assert.Equal("""" & file & """", sheet.Eval("excel_PNGv2(""book.xlsx"",""Sheet1"",""A1:B2"",""v2.png"")"))
         Assert.Equal(New Size(128 + 48, 40 + 20), Size(file))
         IO.File.Delete(file)
         sheet.Eval("excel_PNGv2(""book.xlsx"",""Sheet1"",""A1:B2"",""v2.png"")")
         Assert.False(IO.File.Exists(file))
+        sheet.Eval("excel_PNGv2(""book.xlsx"",""Sheet1"",""A1:B2"",""other.png"")")
+        Assert.True(IO.File.Exists(Path.Combine(sheet.Folder, "other.png")))
+        ' A hidden column D fails to copy; shown again, the same cells are exported.
+        Dim hidden = Path.Combine(sheet.Folder, "hidden.png")
+        Assert.Throws(Of ApplicationException)(Function() sheet.Eval("excel_PNGv2(""book.xlsx"",""Sheet1"",""D1:D2"",""hidden.png"")"))
+        sheet.Eval("excel(""close:book.xlsx"")")
+        sheet.SetWidth(4, 9)
+        sheet.Eval("excel_PNGv2(""book.xlsx"",""Sheet1"",""D1:D2"",""hidden.png"")")
+        Assert.True(IO.File.Exists(hidden))
     End Sub
 
     <Fact>

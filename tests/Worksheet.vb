@@ -57,6 +57,14 @@ Public Class Worksheet
         End Using
     End Function
 
+    ''' <summary>Sets the width of a column of Sheet1 on disk; 0 hides it.</summary>
+    Public Sub SetWidth(column As Integer, width As Double)
+        Using package As New ExcelPackage(New FileInfo(Path.Combine(Folder, "book.xlsx")))
+            package.Workbook.Worksheets("Sheet1").Column(column).Width = width
+            package.Save()
+        End Using
+    End Sub
+
     ''' <summary>What the plug-in logs to standard error while the action runs.</summary>
     Public Shared Function Logged(action As Action) As String
         Dim original = Console.Error

@@ -24,8 +24,9 @@ Public NotInheritable Class Clipboard
         Return _image IsNot Nothing
     End Function
 
+    ''' <summary>A copy of the picture, which its reader may dispose.</summary>
     Public Shared Function GetImage() As Image
-        Return _image
+        Return If(_image Is Nothing, Nothing, DirectCast(_image.Clone(), Image))
     End Function
 
     Public Shared Function Open(owner As IntPtr) As Boolean
