@@ -128,7 +128,6 @@ Public Class WorkbookTests
                      Worksheet.Logged(Sub() result = sheet.Eval("writeCell(1,""book.xlsx"",""Sheet1"",1,0)")))
         Assert.Equal("0", result)
         ' A value that cannot be written is logged and gives 0.
-        sheet.Define("excel", """save:yes""")
         Assert.NotEmpty(Worksheet.Logged(Sub() result = sheet.Eval("writeCell(mat(1,2,1,2),""book.xlsx"",""Sheet1"",1,1)")))
         Assert.Equal("0", result)
     End Sub
