@@ -35,14 +35,4 @@ Public Module Extensions
         Return context.ToString(value)
     End Function
 
-    ''' <summary>Gives the old value and adds one.</summary>
-    Public Function PostInc(ByRef value As Integer) As Integer
-        value += 1
-        Return value - 1
-    End Function
-
-    Public Function Cast(Of T)(values As Array) As List(Of T)
-        Return Enumerable.Cast(Of T)(values).ToList()
-    End Function
-
 End Module

@@ -53,7 +53,7 @@ Public Module Utils
         Dim value = range.Value
         Dim cells = TryCast(value, Object(,))
         If cells Is Nothing Then Return New Entry(ToExpression(value))
-        Dim items As List(Of String) = Extensions.Cast(Of Object)(cells).ConvertAll(AddressOf ToExpression)
+        Dim items As List(Of String) = cells.Cast(Of Object)().ToList().ConvertAll(AddressOf ToExpression)
         Return New Entry("mat(" & String.Join(",", items) & "," & cells.GetLength(0) & "," & cells.GetLength(1) & ")")
     End Function
 

@@ -173,7 +173,7 @@ Namespace Links
     If New Regex("\[.*\]").IsMatch(filePath) Then
       ' "'C:\d\[B.xlsx]S'!A1" splits into "'C:\d\", "B.xlsx" and "S'!A1". Quotes are then
       ' dropped, giving path "C:\d\B.xlsx" and address "S!A1".
-      Dim temp As [String]() = filePath.Split(New [Char]() {"["c, "]"c})
+      Dim temp As String() = filePath.Split(New Char() {"["c, "]"c})
       ' join file
       filePath = Path.Combine(temp(0).Replace("'", ""), temp(1))
       address = temp(2).Replace("'", "")
@@ -203,7 +203,7 @@ Namespace Links
     End If
 
     ' The text before the first "!" is the sheet and the text after it is the range.
-    Dim temp2 As [String]() = address.Split(New [Char]() {"!"c})
+    Dim temp2 As String() = address.Split(New Char() {"!"c})
     Dim sheet As String = temp2(0)
     Dim expr As String = temp2(1)
     ' проверяем наличие файла

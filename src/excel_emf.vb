@@ -19,7 +19,7 @@ Public Class excel_emf
 		{"BEL", "(file,sheet,outrange,renderopt:0-1)"}
 	}
 
-	Private Overloads Sub ThreadProc(sheet As Excel.Worksheet, outRange As String, renderOption As Integer, ByRef output As String)
+	Private Sub ThreadProc(sheet As Excel.Worksheet, outRange As String, renderOption As Integer, ByRef output As String)
 
 		Dim fontSize As Integer = 11
 		' Options above 3 carry a font size, so several calls can use different label sizes. 4
@@ -38,7 +38,7 @@ Public Class excel_emf
 		Dim bContinue As Boolean = False, t As Integer = 0
 
 		While (Not bContinue) AndAlso (t <= 100)
-			Extensions.PostInc(t)
+			t += 1
 			Try
 				sheet.Range(outRange).Select()
 				' Modes 1 and 3 copy with printer appearance, and 0 and 2 with screen
@@ -108,7 +108,7 @@ Public Class excel_emf
 				End While
 				parms.Add(String.Format("- {0} -#{1}#{2}", sLCR, CInt(xCOL + wCOL / 2), fontH / 2))
 				xCOL += wCOL
-				Extensions.PostInc(colIndex)
+				colIndex += 1
 			Next
 
 			Dim yROW As Double = fontH, rowIndex As Integer = rowOffset
@@ -116,7 +116,7 @@ Public Class excel_emf
 				Dim hROW = (pRange.Height / OutRangeH) * targetH
 				parms.Add(String.Format("- {0} -#{1}#{2}", rowIndex, fontW / 2, CInt(yROW + hROW / 2)))
 				yROW += hROW
-				Extensions.PostInc(rowIndex)
+				rowIndex += 1
 			Next
 
 			output = String.Join("|", parms.ToArray)
@@ -148,10 +148,10 @@ Public Class excel_emf
 	''' <param name="result">Where to write the result.</param>
 	Public Function TryEvaluateExpression(value As Entry, context As Store, ByRef result As Entry) As Boolean Implements IComputable.TryEvaluateExpression
 		'== Compute arguments. It throw exception if some error is occur.
-		Dim fileName As String = Extensions.ToString(context, value.Items(0)).Replace("/", "\")
-		Dim sheetName As String = Extensions.ToString(context, value.Items(1))
-		Dim outRange As String = Extensions.ToString(context, value.Items(2))
-		Dim renderOption As Integer = Extensions.ToTNumber(context, value.Items(3)).ToInt32
+		Dim fileName As String = context.ToString(value.Items(0)).Replace("/", "\")
+		Dim sheetName As String = context.ToString(value.Items(1))
+		Dim outRange As String = context.ToString(value.Items(2))
+		Dim renderOption As Integer = context.ToTNumber(value.Items(3)).ToInt32
 
 		fileName = Environment.ExpandEnvironmentVariables(fileName)
 

@@ -29,7 +29,7 @@ Imports System.Threading
 	''' </summary>
 	Private Shared _hashOld As String = String.Empty
 
-	Private Overloads Sub ThreadProc(sheet As Excel.Worksheet, fontSize As Integer, outRange As String, outPath As String, renderOption As Integer, ByRef errorCounter As Integer)
+	Private Sub ThreadProc(sheet As Excel.Worksheet, fontSize As Integer, outRange As String, outPath As String, renderOption As Integer, ByRef errorCounter As Integer)
 		Dim bContinue As Boolean = False
 		Dim i As Integer = 0
 		Dim rng As Excel.Range = sheet.Range(outRange)
@@ -221,7 +221,7 @@ Imports System.Threading
 
 			' Nothing cells keep their place and numbers are rounded to four decimals, so a
 			' change smaller than 0.0001 does not trigger a redraw.
-			Extensions.Cast(Of Object)(vals).ForEach(Sub(x) data.Add(If(IsNumeric(x), CDbl(x).ToString("F4"), x)))
+			vals.Cast(Of Object)().ToList().ForEach(Sub(x) data.Add(If(IsNumeric(x), CDbl(x).ToString("F4"), x)))
 
 			' join all into one string and compose a hash
 			Dim hash As String = String.Join("*/\*", data.ToArray).GetHashCode.ToString
@@ -285,11 +285,11 @@ Imports System.Threading
 	''' <param name="result">Where to write the result.</param>
 	Public Function TryEvaluateExpression(value As Entry, context As Store, ByRef result As Entry) As Boolean Implements IComputable.TryEvaluateExpression
 		'== Compute arguments. It throw exception if some error is occur.
-		Dim fileName As String = Extensions.ToString(context, value.Items(0)).Replace("/", "\")
-		Dim sheetName As String = Extensions.ToString(context, value.Items(1))
-		Dim outRange As String = Extensions.ToString(context, value.Items(2))
-		Dim outPath As String = Extensions.ToString(context, value.Items(3)).Replace("/", "\")
-		Dim renderOption As Integer = Extensions.ToTNumber(context, value.Items(4)).ToInt32
+		Dim fileName As String = context.ToString(value.Items(0)).Replace("/", "\")
+		Dim sheetName As String = context.ToString(value.Items(1))
+		Dim outRange As String = context.ToString(value.Items(2))
+		Dim outPath As String = context.ToString(value.Items(3)).Replace("/", "\")
+		Dim renderOption As Integer = context.ToTNumber(value.Items(4)).ToInt32
 
 		fileName = Environment.ExpandEnvironmentVariables(fileName)
 		outPath = Environment.ExpandEnvironmentVariables(outPath)
