@@ -31,11 +31,11 @@ Namespace Links
     DS.NumberFormat.NumberDecimalSeparator = GlobalProfile.DecimalSymbolStandard.ToString
 
     ' A placeholder is a word in braces, with optional inner spaces, such as "{ row }".
-    Dim populationRgx As Regex = New Regex("\{\s*\w+\s*\}", RegexOptions.Compiled)
+    Dim placeholderRgx As Regex = New Regex("\{\s*\w+\s*\}", RegexOptions.Compiled)
     Dim pattern = TermsConverter.DecodeText(result)
 
     result = String.Empty
-    Dim match_ As Match = populationRgx.Match(pattern)
+    Dim match_ As Match = placeholderRgx.Match(pattern)
     While match_.Success
 
       ' получаем сам текст
@@ -53,7 +53,7 @@ Namespace Links
 
           ' A text result that itself holds placeholders is expanded in turn before it is
           ' inserted.
-          If tempresd.isText AndAlso populationRgx.IsMatch(TermsConverter.DecodeText(tempresd.Text)) Then
+          If tempresd.isText AndAlso placeholderRgx.IsMatch(TermsConverter.DecodeText(tempresd.Text)) Then
             Dim replacecontent As String = TermsConverter.DecodeText(tempresd.Text).Trim(New Char() {""""c})
             Substitute(context, replacecontent)
             replacement = replacecontent
@@ -80,7 +80,7 @@ Namespace Links
       result = result & pattern.Substring(0, match_.Index + replacement.Length)
 
       pattern = pattern.Substring(match_.Index + replacement.Length)
-      match_ = populationRgx.Match(pattern)
+      match_ = placeholderRgx.Match(pattern)
     End While
     result = result & pattern
 
@@ -159,10 +159,10 @@ Namespace Links
 
     '{link analysis} Begin
     ' checking brackets
-    Dim ponderousRgx As New Regex("\{\s*\w+\s*\}", RegexOptions.Compiled)
+    Dim placeholderRgx As New Regex("\{\s*\w+\s*\}", RegexOptions.Compiled)
 
     ' при наличии составных частей (те, которые в фигурных скобках) начинаем их раскрытие
-    If ponderousRgx.IsMatch(link) Then
+    If placeholderRgx.IsMatch(link) Then
       Substitute(context, link)
     End If
 
@@ -230,18 +230,18 @@ Namespace Links
 
       ' An optional worksheet variable named excel holds settings that apply after every write.
       ' Save is checked before quit, so changes are stored before Excel closes.
-      Dim utld As New Entry("excel")
+      Dim settings As New Entry("excel")
 
       '{excel_settings}
-      If context.IsDefined(utld) Then
+      If context.IsDefined(settings) Then
         '#CHANGE 2.1.8216
-        If utld.ToString(context).Contains("save:yes") Then
+        If settings.ToString(context).Contains("save:yes") Then
           Utils.OpenWorkbook(filePath)?.Save()
         End If
         '#ENDCHANGE
 
         '{excel_quit}
-        If utld.ToString(context).Contains("quit:yes") Then
+        If settings.ToString(context).Contains("quit:yes") Then
           Globals.Excel?.Quit()
         End If
       End If

@@ -73,7 +73,7 @@ Public Class excel_pngv2
 
         ' Attempt limit shared by the copy and clipboard loops. Both loops give up at 100
         ' failures.
-        Dim ident As Integer = 100 ' < paste allowed counter
+        Dim attemptLimit As Integer = 100 ' < paste allowed counter
 
         Dim cntr As Integer ' < define retry counter
         Dim imageDone As Boolean = False ' < paste flag
@@ -106,7 +106,7 @@ Public Class excel_pngv2
                 cntr += 1
             End Try
 
-            If cntr = ident Then Throw New System.ApplicationException("Unable to copy the selected range")
+            If cntr = attemptLimit Then Throw New System.ApplicationException("Unable to copy the selected range")
 
         End While
 
@@ -144,8 +144,8 @@ Public Class excel_pngv2
 
         ' Range Width and Height are in points. They serve only as the total that each column
         ' and row size is divided by, to scale it into image pixels.
-        Dim totwidthpxls As Integer = Convert.ToInt32(ws.Range(outRange).Width)
-        Dim totheightpxls As Integer = Convert.ToInt32(ws.Range(outRange).Height)
+        Dim rangeWidthPt As Integer = Convert.ToInt32(ws.Range(outRange).Width)
+        Dim rangeHeightPt As Integer = Convert.ToInt32(ws.Range(outRange).Height)
 
         Dim imgwidthpxls As Integer = Convert.ToInt32(img.Width)
         Dim imgheightpxls As Integer = Convert.ToInt32(img.Height)
@@ -154,7 +154,7 @@ Public Class excel_pngv2
         ' 400 px wide image with 4 columns gives 75 px on the left, and a 200 px tall image
         ' with 10 rows gives 20 px on top.
         Dim offs4lines As Integer = Convert.ToInt32(0.75 * (imgwidthpxls / c))
-        Dim offs4rows As Integer = Convert.ToInt32(1.0 * (imgheightpxls / r))
+        Dim offs4rows As Integer = Convert.ToInt32(imgheightpxls / r)
 
         Dim bm As Bitmap = New Bitmap(imgwidthpxls + offs4lines, imgheightpxls + offs4rows)
         Dim i As Image = img
@@ -167,14 +167,14 @@ Public Class excel_pngv2
             ' above it.
             g.DrawImage(i, New Point(offs4lines, offs4rows))
 
-            Dim D As New StringFormat
-            D.LineAlignment = StringAlignment.Center
-            D.Alignment = StringAlignment.Center
+            Dim sf As New StringFormat
+            sf.LineAlignment = StringAlignment.Center
+            sf.Alignment = StringAlignment.Center
 
-            g.DrawString("R\C", labelFont, Brushes.Black, New PointF(offs4lines / 2, offs4rows / 2), D)
+            g.DrawString("R\C", labelFont, Brushes.Black, New PointF(offs4lines / 2, offs4rows / 2), sf)
 
             Dim x As Double = offs4lines
-            Dim colcntr As Object = 0
+            Dim colcntr As Integer = 0
 
             Dim NewWidth As Double
             Dim OldWidth As Double = 0
@@ -184,7 +184,7 @@ Public Class excel_pngv2
                 OldWidth = cc.Width()
                 ' Example: a 48 pt column in a 192 pt range on a 256 px image becomes 64 px,
                 ' and its label is centred at x + 32.
-                NewWidth = OldWidth / totwidthpxls * imgwidthpxls
+                NewWidth = OldWidth / rangeWidthPt * imgwidthpxls
                 Counter = colcntr + firstCol
 
                 Dim ColName As String = String.Empty
@@ -201,7 +201,7 @@ Public Class excel_pngv2
 
                 End While
 
-                g.DrawString("- " & ColName & " -", labelFont, Brushes.Black, New PointF(x + NewWidth / 2, offs4rows / 2), D)
+                g.DrawString("- " & ColName & " -", labelFont, Brushes.Black, New PointF(x + NewWidth / 2, offs4rows / 2), sf)
                 x += NewWidth
                 colcntr += 1
             Next
@@ -215,8 +215,8 @@ Public Class excel_pngv2
 
             For Each rr As Object In ws.Range(outRange).Rows
                 OldHeigth = rr.Height()
-                NewHeigth = OldHeigth / totheightpxls * imgheightpxls
-                g.DrawString("- " & rowcntr.ToString() & " -", labelFont, Brushes.Black, New PointF(offs4lines / 2, y + NewHeigth / 2), D)
+                NewHeigth = OldHeigth / rangeHeightPt * imgheightpxls
+                g.DrawString("- " & rowcntr.ToString() & " -", labelFont, Brushes.Black, New PointF(offs4lines / 2, y + NewHeigth / 2), sf)
                 y += NewHeigth
                 rowcntr += 1
             Next

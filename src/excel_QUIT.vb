@@ -34,8 +34,8 @@ Public Class excel_quit
     Public Function TryEvaluateExpression(value As Entry, context As SMath.Math.Store, ByRef result As Entry) As Boolean Implements IComputable.TryEvaluateExpression
 
         ' Case is ignored, so "Yes" counts. Any other text, such as "y" or "true", means no.
-        Dim b1 As Boolean = context.ToString(value.Items(0)).ToLower.Equals("yes")
-        Dim b2 As Boolean = context.ToString(value.Items(1)).ToLower.Equals("yes")
+        Dim closeWorkbook As Boolean = context.ToString(value.Items(0)).ToLower.Equals("yes")
+        Dim quitExcel As Boolean = context.ToString(value.Items(1)).ToLower.Equals("yes")
 
         Dim fileName As String = context.ToString(value.Items(2)).Replace("/", "\")
 
@@ -54,8 +54,8 @@ Public Class excel_quit
         ExcelShow()
 
         ' Close(False) discards unsaved changes to the workbook.
-        If b1 Then Call wb.Close(False)
-        If b2 Then Call Globals.Excel.Quit()
+        If closeWorkbook Then Call wb.Close(False)
+        If quitExcel Then Call Globals.Excel.Quit()
 
         ' Returns 1 whatever flags were given.
         result = New Entry(1)

@@ -78,13 +78,13 @@ Public Class excel_emf
 			Dim targetW As Integer = OutRangeW
 			Dim targetH As Integer = OutRangeH
 
-			Dim colWidth As Integer = rng.Columns.Count
-			Dim rowHeigth As Integer = rng.Rows.Count
+			Dim colCount As Integer = rng.Columns.Count
+			Dim rowCount As Integer = rng.Rows.Count
 
 			' Same margin rule as excel_PNG but in points; e.g. a 144 pt range of 3 columns
 			' gives a 36 pt left margin.
-			Dim fontW As Integer = CInt(0.75 * (targetW / colWidth))
-			Dim fontH As Integer = CInt(1 * (targetH / rowHeigth))
+			Dim fieldW As Integer = CInt(0.75 * (targetW / colCount))
+			Dim fieldH As Integer = CInt(targetH / rowCount)
 
 			' Fixed entries are font size, range size, background size including margins,
 			' metafile offset and the centre of the corner label. Column labels and then row
@@ -92,29 +92,29 @@ Public Class excel_emf
 			parms.AddRange(New String() {
 				$"FontSz#{fontSize}",
 				$"RangeXY#{OutRangeW}#{OutRangeH}",
-				$"bgdXY#{targetW + fontW}#{targetH + fontH}",
-				$"emfXY#{fontW}#{fontH}",
-				$"R\C#{fontW / 2}#{fontH / 2}"})
-			Dim xCOL As Double = fontW, colIndex As Integer = 0
+				$"bgdXY#{targetW + fieldW}#{targetH + fieldH}",
+				$"emfXY#{fieldW}#{fieldH}",
+				$"R\C#{fieldW / 2}#{fieldH / 2}"})
+			Dim xCOL As Double = fieldW, colIndex As Integer = 0
 			For Each pRange As Object In sheet.Range(outrange).Columns
 				Dim wCOL = (pRange.Width / OutRangeW) * targetW
 				Dim wCOLIndex = colIndex + colOffset
-				Dim sLCR As String = String.Empty
+				Dim colName As String = String.Empty
 				' Base 26 with no zero digit, as in excel_PNG; e.g. column 28 gives "AB".
 				While (wCOLIndex > 0)
 					Dim lMod As Integer = (wCOLIndex - 1) Mod 26
-					sLCR = Chr(65 + lMod) & sLCR
+					colName = Chr(65 + lMod) & colName
 					wCOLIndex = (wCOLIndex - lMod) \ 26
 				End While
-				parms.Add(String.Format("- {0} -#{1}#{2}", sLCR, CInt(xCOL + wCOL / 2), fontH / 2))
+				parms.Add(String.Format("- {0} -#{1}#{2}", colName, CInt(xCOL + wCOL / 2), fieldH / 2))
 				xCOL += wCOL
 				colIndex += 1
 			Next
 
-			Dim yROW As Double = fontH, rowIndex As Integer = rowOffset
+			Dim yROW As Double = fieldH, rowIndex As Integer = rowOffset
 			For Each pRange As Object In sheet.Range(outrange).Rows
 				Dim hROW = (pRange.Height / OutRangeH) * targetH
-				parms.Add(String.Format("- {0} -#{1}#{2}", rowIndex, fontW / 2, CInt(yROW + hROW / 2)))
+				parms.Add(String.Format("- {0} -#{1}#{2}", rowIndex, fieldW / 2, CInt(yROW + hROW / 2)))
 				yROW += hROW
 				rowIndex += 1
 			Next

@@ -33,8 +33,8 @@ Imports System.Threading
 		Dim bContinue As Boolean = False
 		Dim i As Integer = 0
 		Dim rng As Excel.Range = sheet.Range(outRange)
-		Dim ColWidth As Integer = rng.Columns.Count
-		Dim RowHeigth As Integer = rng.Rows.Count
+		Dim colCount As Integer = rng.Columns.Count
+		Dim rowCount As Integer = rng.Rows.Count
 
 		' errorCounter counts the failed attempts: a copy that throws, or no metafile on the
 		' clipboard after it. Each is tried again, so no older clipboard picture is saved.
@@ -116,8 +116,8 @@ Imports System.Threading
 								' column width and the top one is one average row height, in
 								' output pixels. E.g. 900 px over 3 columns gives 225, and 300
 								' px over 10 rows gives 30.
-								Dim fieldW As Integer = CInt(0.75 * (rangeW / ColWidth))
-								Dim fieldH As Integer = CInt(1 * (rangeH / RowHeigth))
+								Dim fieldW As Integer = CInt(0.75 * (rangeW / colCount))
+								Dim fieldH As Integer = CInt(rangeH / rowCount)
 
 								Dim markImg As Image = New Bitmap(rangeW + fieldW, rangeH + fieldH)
 								Dim markSource As Image = bmpPix
@@ -146,18 +146,18 @@ Imports System.Threading
 										wCOL = (wCOL / OutRangeW) * rangeW
 
 										wCOLIndex = i + colOffset
-										Dim sLCR As String = String.Empty
+										Dim colName As String = String.Empty
 										Dim lMod As Integer = 0
 										' Converts the 1-based column number to letters in
 										' base 26 with no zero digit. E.g. 28 gives remainder
 										' 1 ("B"), then 1 gives "A", so "AB"; 26 gives "Z".
 										While (wCOLIndex > 0)
 											lMod = (wCOLIndex - 1) Mod 26
-											sLCR = Chr(65 + lMod) & sLCR
+											colName = Chr(65 + lMod) & colName
 											wCOLIndex = (wCOLIndex - lMod) \ 26
 										End While
 
-										g1.DrawString("- " & sLCR & " -", labelFont, Brushes.Black, New PointF(xCOL + wCOL / 2, fieldH / 2), sf)
+										g1.DrawString("- " & colName & " -", labelFont, Brushes.Black, New PointF(xCOL + wCOL / 2, fieldH / 2), sf)
 										xCOL += wCOL
 										i += 1
 									Next
