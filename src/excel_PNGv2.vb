@@ -147,8 +147,8 @@ Public Class excel_pngv2
         Dim rangeWidthPt As Integer = Convert.ToInt32(ws.Range(outRange).Width)
         Dim rangeHeightPt As Integer = Convert.ToInt32(ws.Range(outRange).Height)
 
-        Dim imgwidthpxls As Integer = Convert.ToInt32(img.Width)
-        Dim imgheightpxls As Integer = Convert.ToInt32(img.Height)
+        Dim imgwidthpxls As Integer = img.Width
+        Dim imgheightpxls As Integer = img.Height
 
         ' The header margins are 0.75 of an average column and one average row. For example, a
         ' 400 px wide image with 4 columns gives 75 px on the left, and a 200 px tall image
@@ -157,7 +157,6 @@ Public Class excel_pngv2
         Dim offs4rows As Integer = Convert.ToInt32(imgheightpxls / r)
 
         Dim bm As Bitmap = New Bitmap(imgwidthpxls + offs4lines, imgheightpxls + offs4rows)
-        Dim i As Image = img
 
         Using g As Drawing.Graphics = System.Drawing.Graphics.FromImage(bm), labelFont As New Font("Times New Roman", 11, FontStyle.Bold)
 
@@ -165,7 +164,7 @@ Public Class excel_pngv2
 
             ' The copied image is offset by the margins, so the headers fit to its left and
             ' above it.
-            g.DrawImage(i, New Point(offs4lines, offs4rows))
+            g.DrawImage(img, New Point(offs4lines, offs4rows))
 
             Dim sf As New StringFormat
             sf.LineAlignment = StringAlignment.Center
@@ -222,26 +221,17 @@ Public Class excel_pngv2
             Next
         End Using
 
-        Dim RowHeights(r - 1) As Double
-        Dim index As Integer = 0
-
-        For Each i2 As Object In ws.Range(outRange).Rows
-            RowHeights(index) = i2.RowHeight()
-            index += 1
-        Next
-
-        img = bm
         If imageReady Then
 
             ' Saves the annotated bitmap, not the raw clipboard image, and overwrites any file
             ' at outPath.
-            img.Save(outPath, ImageFormat.Png)
+            bm.Save(outPath, ImageFormat.Png)
             ' Remembered only once the PNG is written, so a failed export is tried again.
             _hashOld = hash
 
         End If
+        bm.Dispose()
         img.Dispose()
-        i.Dispose()
 
         ' The path is returned wrapped in double quotes as the function's text result.
         Return String.Format("""{0}""", outPath)

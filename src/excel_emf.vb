@@ -1,5 +1,4 @@
 Imports System.Collections.Generic
-Imports SMath.Controls
 Imports SMath.Manager
 Imports SMath.Math
 Imports SMath.Math.Numeric

@@ -4,12 +4,10 @@ Imports System.Drawing.Drawing2D
 Imports System.Drawing.Imaging
 Imports Microsoft.Office.Interop
 
-Imports SMath.Controls
 Imports SMath.Manager
 Imports SMath.Math
 Imports SMath.Math.Numeric
 
-Imports Pngcs
 Imports System.Threading
 
 ''' <summary>Exports the specified EXCEL range in PNG-file</summary>
@@ -55,7 +53,7 @@ Imports System.Threading
 				If Clipboard.IsFormatAvailable(14) <> 0 Then
 					Dim hptr As IntPtr = Clipboard.GetData(14)
 					' Format 14 is the Windows enhanced metafile format. Passing True lets the
-					' Metafile delete the handle when disposed, which the Using on BMP0 does.
+					' Metafile delete the handle when disposed, which the Using on EMF does.
 					EMF = New Imaging.Metafile(hptr, True)
 				End If
 				Clipboard.Close()
@@ -79,12 +77,12 @@ Imports System.Threading
 			Dim OW As Integer = EMFsize.Width * PNG_Scale
 			Dim OH As Integer = EMFsize.Height * PNG_Scale
 
-			Using BMP0 = EMF
+			Using EMF
 				Using BMP = New Bitmap(OW, OH)
 					Using BMPImg = New Bitmap(iW, iH)
 						Using g0 = Graphics.FromImage(BMPImg)
 							g0.Clear(Color.White)
-							g0.DrawImage(BMP0, 0, 0, iW, iH)
+							g0.DrawImage(EMF, 0, 0, iW, iH)
 						End Using
 						Using g = Graphics.FromImage(BMP)
 							If (renderOption = 1) Or (renderOption = 3) Then
@@ -99,8 +97,6 @@ Imports System.Threading
 							If (renderOption = 0) Or (renderOption = 1) Then
 								BMP.Save(outPath, ImageFormat.Png)
 							ElseIf (renderOption = 2) Or (renderOption = 3) Then
-								Dim bmpPix As Image = BMP
-
 								' evaluate the correcting coords in cells{outRange} if the range contained the CELL MARKINGS
 								Dim sRangeCellMrk = Split(outRange, ":")(0)
 								Dim rowOffset As Integer = sheet.Range(sRangeCellMrk).Row
@@ -109,8 +105,8 @@ Imports System.Threading
 								Dim OutRangeW As Integer = CInt(sheet.Range(outRange).Width)
 								Dim OutRangeH As Integer = CInt(sheet.Range(outRange).Height)
 
-								Dim rangeW As Integer = CInt(bmpPix.Width)
-								Dim rangeH As Integer = CInt(bmpPix.Height)
+								Dim rangeW As Integer = BMP.Width
+								Dim rangeH As Integer = BMP.Height
 
 								' Label margins: the left one is three quarters of the average
 								' column width and the top one is one average row height, in
@@ -120,10 +116,9 @@ Imports System.Threading
 								Dim fieldH As Integer = CInt(rangeH / rowCount)
 
 								Dim markImg As Image = New Bitmap(rangeW + fieldW, rangeH + fieldH)
-								Dim markSource As Image = bmpPix
 								Using g1 = Graphics.FromImage(markImg), labelFont As New Font("Times New Roman", fontSize * PNG_Scale)
 									g1.Clear(Color.White)
-									g1.DrawImage(markSource, New Point(fieldW, fieldH))
+									g1.DrawImage(BMP, New Point(fieldW, fieldH))
 
 									Dim sf As New StringFormat() With {.LineAlignment = StringAlignment.Center, .Alignment = StringAlignment.Center}
 

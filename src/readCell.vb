@@ -64,7 +64,7 @@ Public Class readCell
     ''' </summary>
     Public Function TryEvaluateExpression(ByVal value As Entry, ByVal context As Store, ByRef result As Entry) As Boolean  _
         Implements IComputable.TryEvaluateExpression
-        result = New Entry(0)  'default Return value Not Is used
+        result = New Entry(0)
         ' Items(0) is the file name. Environment variables are expanded, and a relative path
         ' resolves against the worksheet's folder.
         Dim sFileName as String = Environment.ExpandEnvironmentVariables(context.ToString(value.Items(0)))
@@ -89,7 +89,7 @@ Public Class readCell
             ' match a sheet name exactly.
             Dim sheetSmath As TDouble = context.ToTNumber(value.Items(1)).obj
             If sheetSmath.isText Then
-                Dim sSheetTitle As String = sheetSmath.Text.Trim(New Char() {Chr(34)}) ' Chr(34) - "
+                Dim sSheetTitle As String = sheetSmath.Text.Trim(New Char() {ControlChars.Quote})
                 sSheetTitle = TermsConverter.DecodeText(sSheetTitle)
                 Dim iSheetNo As Integer
                 If Int32.TryParse(sSheetTitle, iSheetNo) AndAlso iSheetNo > 0 And iSheetNo <= wbCells.Worksheets.Count Then

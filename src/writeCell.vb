@@ -69,7 +69,7 @@ Public Class writeCell
     ''' </summary>
     Public Function TryEvaluateExpression(ByVal value As Entry, ByVal context As Store, ByRef result As Entry) As Boolean  _
         Implements IComputable.TryEvaluateExpression
-        result = New Entry(0)  'default Return value Not Is used
+        result = New Entry(0)
         ' Items(1) is the file name. Environment variables such as %USERPROFILE% are expanded
         ' before the path is resolved.
         Dim sFileName as String = Environment.ExpandEnvironmentVariables(context.ToString(value.Items(1)))
@@ -97,7 +97,7 @@ Public Class writeCell
             ' case.
             Dim sheetSmath As TDouble = context.ToTNumber(value.Items(2)).obj
             If sheetSmath.isText Then
-                Dim sSheetTitle As String = sheetSmath.Text.Trim(New Char() {Chr(34)}) ' Chr(34) - "
+                Dim sSheetTitle As String = sheetSmath.Text.Trim(New Char() {ControlChars.Quote})
                 sSheetTitle = TermsConverter.DecodeText(sSheetTitle)
                 Dim iSheetNo As Integer
                 If Int32.TryParse(sSheetTitle, iSheetNo) AndAlso iSheetNo > 0 And iSheetNo <= wbCells.Worksheets.Count Then

@@ -122,13 +122,6 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
-        ''' <summary>The height of the range's first row, in points.</summary>
-        Public ReadOnly Property RowHeight As Double
-            Get
-                Return _sheet.Row(_top).Height
-            End Get
-        End Property
-
         ''' <summary>Excel selects the range; the stand-in shows no selection.</summary>
         Public Sub [Select]()
         End Sub

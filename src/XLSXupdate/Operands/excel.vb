@@ -28,7 +28,7 @@ Namespace Global.XLSXupdate.Operands
             Implements IComputable.TryEvaluateExpression
             ' The default disables both saving and quitting. The functions test with a substring
             ' match, so the order of the options and any other text do not matter.
-            result = New Entry("""save:no,quit:no""")  'default Return value Not Is used
+            result = New Entry("""save:no,quit:no""")
             Return True
         End Function
         Public Function NumericEvaluation(ByVal value As Term, ByVal args As TNumber(), ByRef result As TNumber) As Boolean _
