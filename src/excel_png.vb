@@ -189,8 +189,8 @@ Imports System.Threading
 
 		Dim sheet As Excel.Worksheet = Utils.OpenWorksheet(fileName, sheetName)
 		Dim rng As Excel.Range = sheet.Range(outRange)
-		Dim width As Integer = rng.Columns.Count
-		Dim height As Integer = rng.Rows.Count
+		Dim colCount As Integer = rng.Columns.Count
+		Dim rowCount As Integer = rng.Rows.Count
 		Dim fontSize As Integer = 11
 		' Values above 3 carry the label font size and switch to mode 3; e.g. 14 gives font
 		' size 14 in mode 3.
@@ -203,16 +203,16 @@ Imports System.Threading
 		If (renderOption = 1) Or (renderOption = 3) Then
 			' proceed the drawing actions only if something was changed compared to the previous cast
 			' calculate a hash using conditions to draw
-			Dim vals(height, width) As Object
+			Dim vals(rowCount, colCount) As Object
 			' A single-cell range returns a scalar Value rather than an array, so it is stored
 			' at (1,1) to match the 1-based array Excel returns for larger ranges.
-			If (width * height) > 1 Then
+			If (colCount * rowCount) > 1 Then
 				vals = CType(rng.Value, Object(,))
 			Else
 				vals(1, 1) = rng.Value
 			End If
 
-			Dim data As New List(Of String)(New String() {"excel_img_hash", fileName, sheetName, outRange, outPath, renderOption.ToString, fontSize.ToString, width, height})
+			Dim data As New List(Of String)(New String() {"excel_img_hash", fileName, sheetName, outRange, outPath, renderOption.ToString, fontSize.ToString, colCount, rowCount})
 
 			' Nothing cells keep their place and numbers are rounded to four decimals, so a
 			' change smaller than 0.0001 does not trigger a redraw.
