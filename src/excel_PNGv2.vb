@@ -221,15 +221,11 @@ Public Class excel_pngv2
             Next
         End Using
 
-        If imageReady Then
-
-            ' Saves the annotated bitmap, not the raw clipboard image, and overwrites any file
-            ' at outPath.
-            bm.Save(outPath, ImageFormat.Png)
-            ' Remembered only once the PNG is written, so a failed export is tried again.
-            _hashOld = hash
-
-        End If
+        ' Saves the annotated bitmap, not the raw clipboard image, and overwrites any file
+        ' at outPath.
+        bm.Save(outPath, ImageFormat.Png)
+        ' Remembered only once the PNG is written, so a failed export is tried again.
+        _hashOld = hash
         bm.Dispose()
         img.Dispose()
 
@@ -372,13 +368,9 @@ Public Class excel_pngv0
 
         If Not imageReady Then Throw New System.ApplicationException("Unable to obtain the image")
 
-        If imageReady Then
-
-            ' Writes the raw clipboard bitmap, overwriting any existing file.
-            capturedImage.Save(outPath, ImageFormat.Png)
-
-        End If
-        capturedImage?.Dispose()
+        ' Writes the raw clipboard bitmap, overwriting any existing file.
+        capturedImage.Save(outPath, ImageFormat.Png)
+        capturedImage.Dispose()
         capturedImage = Nothing
 
         Return String.Format("""{0}""", outPath)
