@@ -71,9 +71,9 @@ Public Class excel_pngv2
          """{0}""",
          outPath)
 
-        ' Attempt limit shared by the copy and clipboard loops. Both loops give up at 100
-        ' failures.
-        Dim attemptLimit As Integer = 100 ' < paste allowed counter
+        ' Attempt limit of the copy loop: the 100th failed copy raises an error. The clipboard
+        ' loop below keeps its own count.
+        Dim attemptLimit As Integer = 100
 
         Dim cntr As Integer ' < define retry counter
         Dim imageDone As Boolean = False ' < paste flag
